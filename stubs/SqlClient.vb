@@ -203,7 +203,8 @@ Namespace System.Data.SqlClient
                 While reader.Read()
                     Dim values(reader.FieldCount - 1) As Object
                     For i = 0 To values.Length - 1
-                        values(i) = If(TypeOf reader(i) Is Long OrElse TypeOf reader(i) Is Double, Convert.ToDecimal(reader(i)), reader(i))
+                        Dim value = reader.GetValue(i)
+                        values(i) = If(TypeOf value Is Long OrElse TypeOf value Is Double, Convert.ToDecimal(value), value)
                     Next
                     rows.Add(values)
                 End While
