@@ -42,7 +42,7 @@ Public Class Acopio
 
         Dim codigo As Int64 = sentfuncion.Maximo("codDebito", "Debitos") + 1
 
-        b = DateTime.Parse(CStr(Now), formato)
+        b = DateTime.Parse(Now.ToString(formato), formato)
         strFecha = CType(b, String)
 
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "DebitosInsertar")
@@ -279,7 +279,7 @@ Public Class Acopio
         sql += "AND OP.CODDEBITO = " & Codigo_Busqueda & " "
         Try
             cmd = New SqlClient.SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
         End Try
@@ -378,9 +378,10 @@ Public Class Acopio
         Dim ser = New BD.ABD
         cnn = ser.Abrir
         sql = ""
-        sql = "SELECT rtrim(" & nombre_campo & ") AS rango2 FROM " & nombre_tabla & " where " & campo_buscado & " = " & variable_ingresada & " and codempresa = " & codigo_empresa & " " & condicion & " "
+        sql = "SELECT rtrim(" & nombre_campo & ") AS rango2 FROM " & nombre_tabla & " where " & campo_buscado & " = @VALOR and codempresa = " & codigo_empresa & " " & condicion & " "
         Try
             cmd = New SqlClient.SqlCommand(sql, cnn)
+            cmd.Parameters.AddWithValue("@VALOR", If(variable_ingresada, ""))
             dr = cmd.ExecuteReader
             Try
                 dr.Read()
@@ -412,7 +413,7 @@ Public Class Acopio
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -447,7 +448,7 @@ Public Class Acopio
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -476,7 +477,7 @@ Public Class Acopio
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDetalle)
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -492,10 +493,10 @@ Public Class Acopio
                 " AND CODSUCURSALPERTENECE = " & Codigo_Sucursal & "  AND ESTADO = 1 ORDER BY DESVENDEDOR "
         Try
             cmd = New SqlClient.SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
-        Catch
-
+        Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
         End Try
     End Function
@@ -509,10 +510,10 @@ Public Class Acopio
         Try
             cmd.Connection = sqlc
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
-        Catch
-
+        Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
         End Try
     End Function

@@ -97,8 +97,13 @@ Namespace System.Data.SqlClient
         End Function
 
         Public Function ExecuteReader() As SqlDataReader
+            Return ExecuteReader(CommandBehavior.Default)
+        End Function
+
+        ' With CommandBehavior.CloseConnection, closing the reader closes the connection.
+        Public Function ExecuteReader(ByVal behavior As CommandBehavior) As SqlDataReader
             Dim reader As SqliteDataReader = Nothing
-            Execute(Sub(c) reader = c.ExecuteReader())
+            Execute(Sub(c) reader = c.ExecuteReader(behavior))
             Return New SqlDataReader(reader)
         End Function
 

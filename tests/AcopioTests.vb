@@ -65,6 +65,11 @@ INSERT INTO PRODUCTOSUCURSAL VALUES (1,1,25), (2,1,NULL);"
                                "20/12/2026", 0, detalle, codmoneda, 1, impchq)
     End Function
 
+    ' The state of the connection that Acopio keeps in its field of that name.
+    Private Function Conexion(ByVal nombre As String) As ConnectionState
+        Return CType(GetType(Acopio).GetField(nombre, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(acopio), SqlClient.SqlConnection).State
+    End Function
+
     Private Shared Function Columna(ByVal tabla As DataTable, ByVal nombre As String) As Object()
         Return tabla.Rows.Cast(Of DataRow).Select(Function(r) r(nombre)).ToArray()
     End Function
@@ -79,7 +84,9 @@ INSERT INTO PRODUCTOSUCURSAL VALUES (1,1,25), (2,1,NULL);"
         Assert.Equal("Central|Tipo Débito = Pago Beneficiario = Marta Ruiz Tipo de Cheque = Diferido|9010 Cuenta = 123 Banco = Banco Uno Fecha Vencimiento = 20/12/2026|Guaraníes|1500300.5|2",
                      CStr(Valor("SELECT SUCURSAL || '|' || DESCRIPCION || '|' || DOCUMENTO || '|' || MONEDA || '|' || IMPORTE || '|' || CANTIDAD FROM AUDITORIA")))
 
-        ' Without impchq the cheque book keeps its number; a currency that is not in MONEDA is audited blank.
+        ' Without impchq the cheque book keeps its number; a currency that is not in MONEDA is audited blank;
+        ' a machine culture that writes dates otherwise than es-PY changes nothing.
+        CultureInfo.CurrentCulture = New CultureInfo("ko-KR")
         Assert.True(Insertar(Ordenes({"nrorden", "IMPORTE", "IMPORTEPAGO"}, {"7", "10", "10"}), "9", 0))
         Assert.Equal(501L, Valor("SELECT ULTIMONUMERO FROM CHEQUERA"))
         Assert.Equal(6L, Valor("SELECT CODAFECTADA FROM ORDENPAGOCHEQUE WHERE CODDEBITO = 7"))
@@ -135,6 +142,8 @@ INSERT INTO PRODUCTOSUCURSAL VALUES (1,1,25), (2,1,NULL);"
         While dr.Read()
             proveedores.Add(dr("DESPRO"))
         End While
+        dr.Close()
+        Assert.Equal(ConnectionState.Closed, Conexion("cnn"))
         Assert.Equal({"Ruiz, Marta", "Vera, José"}, proveedores.Order())
         Dim tabla = acopio.DsDetalle(3)
         Dim fila = tabla.Select("NROORDEN = 7")(0)
@@ -159,6 +168,7 @@ INSERT INTO PRODUCTOSUCURSAL VALUES (1,1,25), (2,1,NULL);"
     Public Sub Rango2_busca_un_campo_por_codigo_y_empresa()
         Assert.Equal("Pérez Luis", acopio.rango2("DESVENDEDOR", "VENDEDOR", "CODVENDEDOR", "2", 1, "AND ESTADO = 1"))
         Assert.Equal("0", acopio.rango2("DESVENDEDOR", "VENDEDOR", "CODVENDEDOR", "3", 1, "AND ESTADO = 1"))
+        Assert.Equal("Pérez Luis", acopio.rango2("DESVENDEDOR", "VENDEDOR", "NUMVENDEDOR", "V2", 1, ""))
     End Sub
 
     <Fact>
@@ -183,6 +193,8 @@ INSERT INTO PRODUCTOSUCURSAL VALUES (1,1,25), (2,1,NULL);"
         While dr.Read()
             vendedores.Add(dr("DESVENDEDOR"))
         End While
+        dr.Close()
+        Assert.Equal(ConnectionState.Closed, Conexion("cnn"))
         Assert.Equal({"Acosta Rosa", "Pérez Luis"}, vendedores)
     End Sub
 
@@ -191,8 +203,11 @@ INSERT INTO PRODUCTOSUCURSAL VALUES (1,1,25), (2,1,NULL);"
         Dim dr = acopio.Producto_Sucursal(1, 1)
         Assert.True(dr.Read())
         Assert.Equal(25L, dr("CANTIDAD"))
+        dr.Close()
         dr = acopio.Producto_Sucursal(2, 1)
         Assert.True(dr.Read())
         Assert.Equal(0L, dr("CANTIDAD"))
+        dr.Close()
+        Assert.Equal(ConnectionState.Closed, Conexion("sqlc"))
     End Sub
 End Class
