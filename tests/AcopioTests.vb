@@ -70,6 +70,16 @@ INSERT INTO PRODUCTOSUCURSAL VALUES (1,1,25), (2,1,NULL);"
         Return CType(GetType(Acopio).GetField(nombre, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(acopio), SqlClient.SqlConnection).State
     End Function
 
+    ' The column's values over the reader's rows; the reader is closed after.
+    Private Shared Function Leer(ByVal dr As SqlClient.SqlDataReader, ByVal nombre As String) As List(Of String)
+        Dim valores As New List(Of String)
+        While dr.Read()
+            valores.Add(dr(nombre))
+        End While
+        dr.Close()
+        Return valores
+    End Function
+
     Private Shared Function Columna(ByVal tabla As DataTable, ByVal nombre As String) As Object()
         Return tabla.Rows.Cast(Of DataRow).Select(Function(r) r(nombre)).ToArray()
     End Function
@@ -137,12 +147,7 @@ INSERT INTO PRODUCTOSUCURSAL VALUES (1,1,25), (2,1,NULL);"
 
     <Fact>
     Public Sub Detalle_del_cheque_con_sus_proveedores()
-        Dim dr = acopio.drDetalle(3)
-        Dim proveedores As New List(Of String)
-        While dr.Read()
-            proveedores.Add(dr("DESPRO"))
-        End While
-        dr.Close()
+        Dim proveedores = Leer(acopio.drDetalle(3), "DESPRO")
         Assert.Equal(ConnectionState.Closed, Conexion("cnn"))
         Assert.Equal({"Ruiz, Marta", "Vera, José"}, proveedores.Order())
         Dim tabla = acopio.DsDetalle(3)
@@ -188,12 +193,7 @@ INSERT INTO PRODUCTOSUCURSAL VALUES (1,1,25), (2,1,NULL);"
 
     <Fact>
     Public Sub CargarVendedores_da_los_activos_de_la_sucursal()
-        Dim dr = acopio.CargarVendedores(1, 1)
-        Dim vendedores As New List(Of String)
-        While dr.Read()
-            vendedores.Add(dr("DESVENDEDOR"))
-        End While
-        dr.Close()
+        Dim vendedores = Leer(acopio.CargarVendedores(1, 1), "DESVENDEDOR")
         Assert.Equal(ConnectionState.Closed, Conexion("cnn"))
         Assert.Equal({"Acosta Rosa", "Pérez Luis"}, vendedores)
     End Sub
