@@ -13,9 +13,6 @@ Public Class Acopio
     Dim myTrans As SqlTransaction
     Dim dtCodigo, dtCodigo2 As DataTable
     Dim i As Integer
-    Dim strFecha As String
-    Dim formato As New System.Globalization.CultureInfo("es-PY", True)
-    Dim fecha, b As DateTime
     Dim dtDescripcion, dtDetalle As DataTable
     Dim detordenpago As New DataTable("DETALLE")
     Dim detOrdenes As New DataTable("DETALLE")
@@ -41,9 +38,6 @@ Public Class Acopio
         Dim cmd As SqlClient.SqlCommand = cnn.CreateCommand()
 
         Dim codigo As Int64 = sentfuncion.Maximo("codDebito", "Debitos") + 1
-
-        b = DateTime.Parse(Now.ToString(formato), formato)
-        strFecha = CType(b, String)
 
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "DebitosInsertar")
         cmd.Connection = cnn

@@ -95,7 +95,7 @@ INSERT INTO PRODUCTOSUCURSAL VALUES (1,1,25), (2,1,NULL);"
                      CStr(Valor("SELECT SUCURSAL || '|' || DESCRIPCION || '|' || DOCUMENTO || '|' || MONEDA || '|' || IMPORTE || '|' || CANTIDAD FROM AUDITORIA")))
 
         ' Without impchq the cheque book keeps its number; a currency that is not in MONEDA is audited blank;
-        ' a machine culture that writes dates otherwise than es-PY changes nothing.
+        ' the machine's culture changes nothing.
         CultureInfo.CurrentCulture = New CultureInfo("ko-KR")
         Assert.True(Insertar(Ordenes({"nrorden", "IMPORTE", "IMPORTEPAGO"}, {"7", "10", "10"}), "9", 0))
         Assert.Equal(501L, Valor("SELECT ULTIMONUMERO FROM CHEQUERA"))
