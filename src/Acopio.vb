@@ -31,7 +31,6 @@ Public Class Acopio
                       ByVal nombrebene As String, ByVal cotizacion1 As String, ByVal cotizacion2 As String, ByVal codusuario As Integer, ByVal codempresa As Integer,
                       ByVal tipocheque As Integer, ByVal fechavencimiento As String, ByVal debitado As Integer, ByVal detordenpago As DataTable, codmoneda As String, codsucursal As Int64, impchq As Int64) As Boolean
 
-        cnn = New SqlConnection
         Dim BAsSerial As New BD.ABD
         cnn = BAsSerial.Abrir
 
@@ -154,10 +153,8 @@ Public Class Acopio
     End Function
 
     Function DsRecorrerCodigo(ByVal cod_empresa As Int64) As DataSet
-        cnn = New SqlConnection
         Dim BAs As New BD.ABD
         cnn = BAs.Abrir
-        da = New SqlDataAdapter
         Try
             sql = "SELECT RTRIM(D.CODDEBITO) As CODDEBITO, D.CODBANCO, RTRIM(B.NUMBANCO) AS NUMBANCO FROM Debitos D, BANCO B WHERE D.CODEMPRESA = " & cod_empresa & " AND D.CODBANCO=B.CODBANCO"
             da = New SqlDataAdapter(sql, cnn)
@@ -173,10 +170,8 @@ Public Class Acopio
     End Function
 
     Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As String, ByVal codigo_empresa As Int64) As DataSet
-        cnn = New SqlConnection
         Dim BAs As New BD.ABD
         cnn = BAs.Abrir
-        da = New SqlDataAdapter
         sql = ""
         sql = "SELECT RTRIM(A.CODACOPIO) AS CODACOPIO, RTRIM(A.NUMACOPIO) AS NUMACOPIO, " & vbCrLf
         sql += " RTRIM(TC.NUMTIPOCOMPRO) AS NUMTIPOCOMPRO, " & vbCrLf
@@ -197,7 +192,6 @@ Public Class Acopio
     End Function
 
     Function SaldoOrdenPagoCheque(ByVal Nro_Orden As Int64, ByVal codDebito As Int64, ByVal empCodigo As Int64) As String
-        cnn = New SqlConnection
         Dim BAs As New BD.ABD
         cnn = BAs.Abrir
         sql = ""
@@ -235,7 +229,6 @@ Public Class Acopio
 
 
     Function SaldoPagoRetenFactura(ByVal Codcompra As Int64, ByVal empCodigo As Int64) As String
-        cnn = New SqlConnection
         Dim BAs As New BD.ABD
         cnn = BAs.Abrir
         sql = ""
@@ -262,7 +255,6 @@ Public Class Acopio
 
     Function drDetalle(ByVal Codigo_Busqueda As Int64) As SqlDataReader
         Dim ser As New BD.ABD
-        ser = New BD.ABD
         cnn = ser.Abrir
         sql = ""
         sql = "SELECT OP.NROORDEN, OP.IMPORTE, O.NROORDEN, O.CODPROVEEDOR, P.NUMPROVEEDOR, " & vbCrLf
