@@ -11,7 +11,6 @@ Namespace SentAuditoria
                                         "IMPORTE", "CANTIDAD", "ACCION", "ANULADO", "ELIMINADO", "CODUSUARIO", "CODEMPRESA"}
             Dim valores() As Object = {proceso, sucursal, descripcion, documento, moneda, cotizacion1, cotizacion2, fecha1, fecha2, observacion,
                                        importe, cantidad, accion, anulado, eliminado, codusuario, codempresa}
-            cmd.Parameters.Clear()
             cmd.CommandText = "INSERT INTO AUDITORIA (FECHAHORA, " & String.Join(", ", columnas) & ") VALUES (GETDATE(), @" & String.Join(", @", columnas) & ")"
             For i As Integer = 0 To columnas.Length - 1
                 cmd.Parameters.AddWithValue("@" & columnas(i), valores(i))
